@@ -18,6 +18,12 @@ Public Class AzureFunctions
     Public Shared Property AccountKey As String
 
     ''' <summary>
+    ''' The connection string that every call formats with AccountName ({0}) and AccountKey ({1}).
+    ''' The default names the public Azure endpoint; set it to point the library at another server.
+    ''' </summary>
+    Public Shared Property ConnectionStringFormat As String = "DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net"
+
+    ''' <summary>
     ''' This function returns yes if the container exists
     ''' </summary>
     <DebuggerNonUserCode()>
@@ -56,7 +62,7 @@ Public Class AzureFunctions
         Dim r As New AzureResult
         Try
             'Parse the connection string and return a reference to the storage account.
-            Dim storageConnectionString As String = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            Dim storageConnectionString As String = String.Format(ConnectionStringFormat, AccountName, AccountKey)
             Dim storageAccount As CloudStorageAccount = Nothing
 
             Dim Retries As Integer = 3
@@ -203,7 +209,7 @@ Public Class AzureFunctions
         Dim rval As New AzureResult
         Try
             'Parse the connection string and return a reference to the storage account.
-            Dim storageConnectionString As String = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            Dim storageConnectionString As String = String.Format(ConnectionStringFormat, AccountName, AccountKey)
             Dim storageAccount As CloudStorageAccount = Nothing
             Dim Retries As Integer = 3
             While Retries > 0
@@ -366,7 +372,7 @@ Public Class AzureFunctions
         End Try
         Try
             'Parse the connection string and return a reference to the storage account.
-            Dim storageConnectionString As String = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            Dim storageConnectionString As String = String.Format(ConnectionStringFormat, AccountName, AccountKey)
             Dim storageAccount As CloudStorageAccount = Nothing
             Dim Retries As Integer = 3
             While Retries > 0
@@ -668,7 +674,7 @@ Public Class AzureFunctions
         End Try
         Try
             'Parse the connection string and return a reference to the storage account.
-            Dim storageConnectionString As String = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            Dim storageConnectionString As String = String.Format(ConnectionStringFormat, AccountName, AccountKey)
             Dim storageAccount As CloudStorageAccount = Nothing
             Dim Retries As Integer = 3
             While Retries > 0
@@ -971,7 +977,7 @@ Public Class AzureFunctions
         Dim rval As New AzureResult
         Try
             'Parse the connection string and return a reference to the storage account.
-            Dim storageConnectionString As String = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            Dim storageConnectionString As String = String.Format(ConnectionStringFormat, AccountName, AccountKey)
             Dim storageAccount As CloudStorageAccount = Nothing
             Dim Retries As Integer = 3
             While Retries > 0
@@ -1217,7 +1223,7 @@ Public Class AzureFunctions
         Dim fileStream As Stream = Nothing
         Try
             'Parse the connection string and return a reference to the storage account.
-            Dim storageConnectionString As String = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            Dim storageConnectionString As String = String.Format(ConnectionStringFormat, AccountName, AccountKey)
             Try
 
                 ' Opened with FileShare.ReadWrite so that a file the app still holds open for
@@ -1578,7 +1584,7 @@ Public Class AzureFunctions
         Dim rval As New AzureResult
         Try
             'Parse the connection string and return a reference to the storage account.
-            Dim storageConnectionString As String = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            Dim storageConnectionString As String = String.Format(ConnectionStringFormat, AccountName, AccountKey)
             Dim storageAccount As CloudStorageAccount = Nothing
             Dim Retries As Integer = 3
             While Retries > 0
@@ -1806,7 +1812,7 @@ Public Class AzureFunctions
         Dim FileTime As Date = Date.MinValue
         Try
             'Parse the connection string and return a reference to the storage account.
-            Dim storageConnectionString As String = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            Dim storageConnectionString As String = String.Format(ConnectionStringFormat, AccountName, AccountKey)
             Dim storageAccount As CloudStorageAccount = Nothing
             Dim Retries As Integer = 3
             While Retries > 0
@@ -1816,6 +1822,7 @@ Public Class AzureFunctions
                 Catch ex As Exception
                     rval.ErrorCode = AzureResult.AzureResultCode.AccountCreationFailure
                     rval.Ex = ex
+                    oAzureResult = rval
                     Return Date.MinValue
                 End Try
             End While
@@ -2030,7 +2037,7 @@ Public Class AzureFunctions
         Dim res As New AzureResult
         Try
             'Parse the connection string and return a reference to the storage account.
-            Dim storageConnectionString As String = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            Dim storageConnectionString As String = String.Format(ConnectionStringFormat, AccountName, AccountKey)
             Dim storageAccount As CloudStorageAccount = Nothing
             Dim Retries As Integer = 3
             While Retries > 0
@@ -2106,7 +2113,7 @@ Public Class AzureFunctions
         Dim res As New AzureResult
         Try
             'Parse the connection string and return a reference to the storage account.
-            Dim storageConnectionString As String = String.Format("DefaultEndpointsProtocol=https;AccountName={0};AccountKey={1};EndpointSuffix=core.windows.net", AccountName, AccountKey)
+            Dim storageConnectionString As String = String.Format(ConnectionStringFormat, AccountName, AccountKey)
             Dim storageAccount As CloudStorageAccount = Nothing
             Dim Retries As Integer = 3
             While Retries > 0
