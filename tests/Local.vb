@@ -35,12 +35,12 @@ Public Module Local
         Return sFolder
     End Function
 
-    ''' <summary>The blob's server-side metadata, read through the storage client.</summary>
-    Public Function ServerMetadata(AzureFileName As String, AzureContainerName As String) As IDictionary(Of String, String)
+    ''' <summary>The blob as the server holds it, with its properties and metadata fetched through the storage client.</summary>
+    Public Function ServerBlob(AzureFileName As String, AzureContainerName As String) As Blob.CloudBlockBlob
         Dim oAccount As CloudStorageAccount = CloudStorageAccount.Parse(String.Format(LocalFormat, DevAccountName, DevAccountKey))
-        Dim oBlob = oAccount.CreateCloudBlobClient().GetContainerReference(AzureContainerName).GetBlockBlobReference(AzureFileName)
+        Dim oBlob As Blob.CloudBlockBlob = oAccount.CreateCloudBlobClient().GetContainerReference(AzureContainerName).GetBlockBlobReference(AzureFileName)
         oBlob.FetchAttributes()
-        Return oBlob.Metadata
+        Return oBlob
     End Function
 
 End Module

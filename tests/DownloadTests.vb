@@ -1,0 +1,51 @@
+Public Class DownloadTests
+
+    Public Sub New()
+        UseLocalServer()
+    End Sub
+
+    <Fact>
+    Public Sub DownloadWritesTheBlobsBytesAndTime()
+        Dim sContainer As String = NewContainerName()
+        Dim bytes As Byte() = {0, 1, 2, 250, 255}
+        AzureFunctions.UploadDocumentToAzure(NewFile("data.bin", bytes), "data.bin", sContainer)
+        Dim sFolder As String = NewFolder()
+
+        Assert.Equal(AzureResult.AzureResultCode.Ok, AzureFunctions.DownloadDocumentFromAzure("data.bin", sContainer, sFolder, "copy.bin").ErrorCode)
+
+        Dim sCopy As String = IO.Path.Combine(sFolder, "copy.bin")
+        Assert.Equal(bytes, IO.File.ReadAllBytes(sCopy))
+        Assert.Equal(ServerBlob("data.bin", sContainer).Properties.LastModified.Value.DateTime, IO.File.GetLastWriteTime(sCopy))
+    End Sub
+
+    <Fact>
+    Public Sub EmptyBlobGivesIsEmptyFailureAndNoFile()
+        Dim sContainer As String = NewContainerName()
+        AzureFunctions.UploadDocumentToAzure(NewFile("empty.txt", {}), "empty.txt", sContainer)
+        Dim sFolder As String = NewFolder()
+
+        Assert.Equal(AzureResult.AzureResultCode.BlockBlobRetrievalStreamIsEmptyFailure, AzureFunctions.DownloadDocumentFromAzure("empty.txt", sContainer, sFolder, "empty.txt").ErrorCode)
+        Assert.False(IO.File.Exists(IO.Path.Combine(sFolder, "empty.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub BlobOverTenMillionBytesArrivesWhole()
+        Dim sContainer As String = NewContainerName()
+        Dim bytes(10000000) As Byte
+        Dim oRandom As New Random(7)
+        oRandom.NextBytes(bytes)
+        AzureFunctions.UploadDocumentToAzure(NewFile("large.bin", bytes), "large.bin", sContainer)
+        Dim sFolder As String = NewFolder()
+
+        Assert.Equal(AzureResult.AzureResultCode.Ok, AzureFunctions.DownloadDocumentFromAzure("large.bin", sContainer, sFolder, "large.bin").ErrorCode)
+        Assert.Equal(bytes, IO.File.ReadAllBytes(IO.Path.Combine(sFolder, "large.bin")))
+    End Sub
+
+    <Fact>
+    Public Sub MissingBlobGivesBlockBlobExistenceFailure()
+        Dim sContainer As String = NewContainerName()
+        AzureFunctions.GetOrCreateAzureContainer(sContainer)
+        Assert.Equal(AzureResult.AzureResultCode.BlockBlobExistenceFailure, AzureFunctions.DownloadDocumentFromAzure("missing.txt", sContainer, NewFolder(), "missing.txt").ErrorCode)
+    End Sub
+
+End Class
