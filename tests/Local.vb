@@ -1,9 +1,10 @@
+' The tests share AzureFunctions' shared settings, so they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Points the library at the local Azurite started by the README's test command, and makes the
 ''' names and files that each test uses for itself.
 ''' </summary>
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 Public Module Local
 
     Public Const DevAccountName As String = "devstoreaccount1"
