@@ -1377,11 +1377,9 @@ Public Class AzureFunctions
             Try
                 If Not CloudBlobContainerExists(container) Then
                     Try
-                        ' Creates the container with Blob public access: anyone can read a blob by
-                        ' its URL without the key, though listing the container still needs
-                        ' credentials. GetOrCreateAzureContainer uses default access instead, so
-                        ' the two paths leave containers with different access levels.
-                        container.CreateIfNotExists(BlobContainerPublicAccessType.Blob, Nothing, Nothing)
+                        ' Creates the container with no public access, like GetOrCreateAzureContainer,
+                        ' so a blob can be read only with the account's credentials.
+                        container.CreateIfNotExists(BlobContainerPublicAccessType.Off, Nothing, Nothing)
                     Catch ex As Exception
                         rval.ErrorCode = AzureResult.AzureResultCode.BlobContainerExistenceFailure
                         rval.Ex = ex
@@ -1524,7 +1522,7 @@ Public Class AzureFunctions
                         End Try
                         ' A value that is empty after trimming removes the key instead of storing
                         ' it. Keys must meet the service's metadata naming rules (valid C#
-                        ' identifiers), or SetMetadata fails and the failure is swallowed below.
+                        ' identifiers), or SetMetadata fails and the upload reports it below.
                         value = value.Trim
                         If Not String.IsNullOrEmpty(value) Then
                             If blockBlob.Metadata.ContainsKey(key) Then
@@ -1542,13 +1540,14 @@ Public Class AzureFunctions
                 End If
                 If bChanged Then
                     ' SetMetadata sends this reference's whole Metadata set, which holds only the
-                    ' keys added above. Any failure in this block is swallowed, so the upload
-                    ' still reports its own result even when the metadata was not written.
+                    ' keys added above. A failure here reports BlockBlobFailure, though the
+                    ' content is already uploaded.
                     blockBlob.SetMetadata()
                 End If
 
             Catch ex As Exception
-
+                rval.ErrorCode = AzureResult.AzureResultCode.BlockBlobFailure
+                rval.Ex = ex
             End Try
 
 
@@ -1578,7 +1577,7 @@ Public Class AzureFunctions
 
     ''' <summary>
     ''' Rewrites LastModified and the given keys on a blob without uploading content. A missing
-    ''' container is created first, with the same Blob public access as the upload.
+    ''' container is created first, with no public access, as the upload does.
     ''' </summary>
     Public Shared Function UpdateDocumentMetadataToAzure(Destination As String, AzureContainerName As String, oMetadata As AzureMetaData) As AzureResult
         Dim rval As New AzureResult
@@ -1644,7 +1643,7 @@ Public Class AzureFunctions
             Try
                 If Not CloudBlobContainerExists(container) Then
                     Try
-                        container.CreateIfNotExists(BlobContainerPublicAccessType.Blob, Nothing, Nothing)
+                        container.CreateIfNotExists(BlobContainerPublicAccessType.Off, Nothing, Nothing)
                     Catch ex As Exception
                         rval.ErrorCode = AzureResult.AzureResultCode.BlobContainerExistenceFailure
                         rval.Ex = ex
@@ -1673,6 +1672,15 @@ Public Class AzureFunctions
                 Return rval
             End If
 
+            Try
+                ' Reads the blob's current metadata, so that SetMetadata below keeps the keys that
+                ' oMetadata does not list. A missing blob fails here.
+                blockBlob.FetchAttributes()
+            Catch ex As Exception
+                rval.ErrorCode = AzureResult.AzureResultCode.BlockBlobExistenceFailure
+                rval.Ex = ex
+                Return rval
+            End Try
 
             Dim strModified As String = String.Empty
             Try
@@ -1722,13 +1730,13 @@ Public Class AzureFunctions
                 End If
                 If bChanged Then
                     ' SetMetadata writes this reference's whole Metadata set as the blob's
-                    ' metadata. The reference was created here and never fetched from the service,
-                    ' so its set holds only the keys added above.
+                    ' metadata: the keys fetched above with the changes made here.
                     blockBlob.SetMetadata()
                 End If
 
             Catch ex As Exception
-
+                rval.ErrorCode = AzureResult.AzureResultCode.BlockBlobFailure
+                rval.Ex = ex
             End Try
 
         Catch ex As Exception
@@ -1739,31 +1747,30 @@ Public Class AzureFunctions
     End Function
 
     ''' <summary>
-    ''' Writes the downloaded buffer to FileName, creating the folder first. Every failure is
-    ''' swallowed, so callers get no exception and no signal when the file was not written. The
-    ''' Catch blocks around its calls only see what escapes from here.
+    ''' Writes the downloaded buffer to FileName, creating the folder first. A folder that cannot
+    ''' be made or a file that cannot be created throws to the callers, which report
+    ''' BlockBlobRetrievalFileFailure.
     ''' </summary>
     Private Shared Sub SaveMemoryStream(ms As MemoryStream, FileName As String)
         If ms Is Nothing Then
             Return
         End If
         Try
-            ' GetDirectoryName returns an empty string for a bare file name. Directory.Exists then
-            ' returns False and CreateDirectory throws, and the Catch returns, so a FileName with
-            ' no directory part writes no file.
-            If Not System.IO.Directory.Exists(IO.Path.GetDirectoryName(FileName)) Then
+            ' GetDirectoryName returns an empty string for a bare file name, which is written to
+            ' the current folder.
+            If Not String.IsNullOrEmpty(IO.Path.GetDirectoryName(FileName)) AndAlso Not System.IO.Directory.Exists(IO.Path.GetDirectoryName(FileName)) Then
                 System.IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(FileName))
             End If
         Catch ex As Exception
-            Return
+            Throw
         End Try
         Dim fs As FileStream = Nothing
         Try
-            ' File.Create replaces the content of an existing file. If it throws, fs stays Nothing
-            ' and the method returns without touching the disk.
+            ' File.Create replaces the content of an existing file. If it throws, the error goes
+            ' to the caller.
             fs = System.IO.File.Create(FileName)
         Catch ex As Exception
-
+            Throw
         End Try
         If fs IsNot Nothing Then
             Try

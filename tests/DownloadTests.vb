@@ -19,6 +19,34 @@ Public Class DownloadTests
     End Sub
 
     <Fact>
+    Public Sub DownloadToABareFileNameWritesIntoTheCurrentFolder()
+        Dim sContainer As String = NewContainerName()
+        AzureFunctions.UploadDocumentToAzure(NewFile("data.bin", {1, 2}), "data.bin", sContainer)
+        Dim sCurrent As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = NewFolder()
+        Try
+            Assert.Equal(AzureResult.AzureResultCode.Ok, AzureFunctions.DownloadDocumentFromAzure("data.bin", sContainer, String.Empty, "copy.bin").ErrorCode)
+            Assert.Equal(New Byte() {1, 2}, IO.File.ReadAllBytes("copy.bin"))
+        Finally
+            Environment.CurrentDirectory = sCurrent
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DownloadThatCannotWriteTheFileGivesFileFailure()
+        Dim sContainer As String = NewContainerName()
+        AzureFunctions.UploadDocumentToAzure(NewFile("data.bin", {1, 2}), "data.bin", sContainer)
+        Dim sFile As String = NewFile("file.txt", {1})
+
+        ' A folder under a file cannot be made.
+        Assert.Equal(AzureResult.AzureResultCode.BlockBlobRetrievalFileFailure, AzureFunctions.DownloadDocumentFromAzure("data.bin", sContainer, IO.Path.Combine(sFile, "sub"), "copy.bin").ErrorCode)
+        ' A file held open without sharing cannot be replaced.
+        Using oLock As IO.FileStream = IO.File.Open(sFile, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None)
+            Assert.Equal(AzureResult.AzureResultCode.BlockBlobRetrievalFileFailure, AzureFunctions.DownloadDocumentFromAzure("data.bin", sContainer, IO.Path.GetDirectoryName(sFile), "file.txt").ErrorCode)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EmptyBlobGivesIsEmptyFailureAndNoFile()
         Dim sContainer As String = NewContainerName()
         AzureFunctions.UploadDocumentToAzure(NewFile("empty.txt", {}), "empty.txt", sContainer)

@@ -22,6 +22,16 @@ Public Class UploadTests
         Assert.Equal("kim", oBlob.Metadata("Author"))
         Assert.Equal("20200102030405", oBlob.Metadata("LastModified"))
         Assert.False(oBlob.Metadata.ContainsKey("Note"))
+        ' The container it created gives no anonymous read.
+        Assert.Equal(Blob.BlobContainerPublicAccessType.Off, oBlob.Container.GetPermissions().PublicAccess)
+    End Sub
+
+    <Fact>
+    Public Sub UploadWithAKeyTheServiceRefusesReportsBlockBlobFailure()
+        Dim sContainer As String = NewContainerName()
+        Dim oMetaData As New AzureMetaData
+        oMetaData.SetMetaData("bad key", "x")
+        Assert.Equal(AzureResult.AzureResultCode.BlockBlobFailure, AzureFunctions.UploadDocumentToAzure(NewFile("bad.txt", {1}), "bad.txt", sContainer, oMetaData).ErrorCode)
     End Sub
 
     <Fact>
