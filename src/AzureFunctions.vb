@@ -153,11 +153,11 @@ Public Class AzureFunctions
                         ' the method returns without assigning ErrorCode or Ex, and nothing is
                         ' deleted.
                         Dim extension As String = System.IO.Path.GetExtension(AzureFileName)
-                        Dim alt_extension As String = String.Empty
+                        Dim alt_filename As String = String.Empty
                         If extension = extension.ToLower() Then
-                            alt_extension = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToUpper()
+                            alt_filename = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToUpper()
                             Try
-                                blockBlob = container.GetBlockBlobReference(alt_extension)
+                                blockBlob = container.GetBlockBlobReference(alt_filename)
                             Catch ex As Exception
                                 Return r
                             End Try
@@ -165,9 +165,9 @@ Public Class AzureFunctions
                                 Return r
                             End If
                         ElseIf extension = extension.ToUpper() Then
-                            alt_extension = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToLower()
+                            alt_filename = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToLower()
                             Try
-                                blockBlob = container.GetBlockBlobReference(alt_extension)
+                                blockBlob = container.GetBlockBlobReference(alt_filename)
                             Catch ex As Exception
                                 Return r
                             End Try
@@ -304,11 +304,11 @@ Public Class AzureFunctions
                         ' extension, GetExtension gives an empty string that takes the first
                         ' branch, and the retried name equals the original.
                         Dim extension As String = System.IO.Path.GetExtension(AzureFileName)
-                        Dim alt_extension As String = String.Empty
+                        Dim alt_filename As String = String.Empty
                         If extension = extension.ToLower() Then
-                            alt_extension = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToUpper()
+                            alt_filename = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToUpper()
                             Try
-                                blockBlob = container.GetBlockBlobReference(alt_extension)
+                                blockBlob = container.GetBlockBlobReference(alt_filename)
                             Catch ex As Exception
                                 rval.ErrorCode = AzureResult.AzureResultCode.BlockBlobFailure
                                 rval.Ex = ex
@@ -319,9 +319,9 @@ Public Class AzureFunctions
                                 Return rval
                             End If
                         ElseIf extension = extension.ToUpper() Then
-                            alt_extension = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToLower()
+                            alt_filename = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToLower()
                             Try
-                                blockBlob = container.GetBlockBlobReference(alt_extension)
+                                blockBlob = container.GetBlockBlobReference(alt_filename)
                             Catch ex As Exception
                                 rval.ErrorCode = AzureResult.AzureResultCode.BlockBlobFailure
                                 rval.Ex = ex
@@ -462,11 +462,11 @@ Public Class AzureFunctions
                         ' to all upper, or the reverse). The time and download steps below act on
                         ' whichever blob was found.
                         Dim extension As String = System.IO.Path.GetExtension(AzureFileName)
-                        Dim alt_extension As String = String.Empty
+                        Dim alt_filename As String = String.Empty
                         If extension = extension.ToLower() Then
-                            alt_extension = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToUpper()
+                            alt_filename = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToUpper()
                             Try
-                                blockBlob = container.GetBlockBlobReference(alt_extension)
+                                blockBlob = container.GetBlockBlobReference(alt_filename)
                             Catch ex As Exception
                                 rval.ErrorCode = AzureResult.AzureResultCode.BlockBlobFailure
                                 rval.Ex = ex
@@ -477,9 +477,9 @@ Public Class AzureFunctions
                                 Return rval
                             End If
                         ElseIf extension = extension.ToUpper() Then
-                            alt_extension = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToLower()
+                            alt_filename = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToLower()
                             Try
-                                blockBlob = container.GetBlockBlobReference(alt_extension)
+                                blockBlob = container.GetBlockBlobReference(alt_filename)
                             Catch ex As Exception
                                 rval.ErrorCode = AzureResult.AzureResultCode.BlockBlobFailure
                                 rval.Ex = ex
@@ -764,11 +764,11 @@ Public Class AzureFunctions
                         ' to all upper, or the reverse). The time and download steps below act on
                         ' whichever blob was found.
                         Dim extension As String = System.IO.Path.GetExtension(AzureFileName)
-                        Dim alt_extension As String = String.Empty
+                        Dim alt_filename As String = String.Empty
                         If extension = extension.ToLower() Then
-                            alt_extension = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToUpper()
+                            alt_filename = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToUpper()
                             Try
-                                blockBlob = container.GetBlockBlobReference(alt_extension)
+                                blockBlob = container.GetBlockBlobReference(alt_filename)
                             Catch ex As Exception
                                 rval.ErrorCode = AzureResult.AzureResultCode.BlockBlobFailure
                                 rval.Ex = ex
@@ -779,9 +779,9 @@ Public Class AzureFunctions
                                 Return rval
                             End If
                         ElseIf extension = extension.ToUpper() Then
-                            alt_extension = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToLower()
+                            alt_filename = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToLower()
                             Try
-                                blockBlob = container.GetBlockBlobReference(alt_extension)
+                                blockBlob = container.GetBlockBlobReference(alt_filename)
                             Catch ex As Exception
                                 rval.ErrorCode = AzureResult.AzureResultCode.BlockBlobFailure
                                 rval.Ex = ex
@@ -1067,11 +1067,11 @@ Public Class AzureFunctions
                         ' to all upper, or the reverse). The download below acts on whichever blob
                         ' was found.
                         Dim extension As String = System.IO.Path.GetExtension(AzureFileName)
-                        Dim alt_extension As String = String.Empty
+                        Dim alt_filename As String = String.Empty
                         If extension = extension.ToLower() Then
-                            alt_extension = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToUpper()
+                            alt_filename = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToUpper()
                             Try
-                                blockBlob = container.GetBlockBlobReference(alt_extension)
+                                blockBlob = container.GetBlockBlobReference(alt_filename)
                             Catch ex As Exception
                                 rval.ErrorCode = AzureResult.AzureResultCode.BlockBlobFailure
                                 rval.Ex = ex
@@ -1082,9 +1082,9 @@ Public Class AzureFunctions
                                 Return rval
                             End If
                         ElseIf extension = extension.ToUpper() Then
-                            alt_extension = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToLower()
+                            alt_filename = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToLower()
                             Try
-                                blockBlob = container.GetBlockBlobReference(alt_extension)
+                                blockBlob = container.GetBlockBlobReference(alt_filename)
                             Catch ex As Exception
                                 rval.ErrorCode = AzureResult.AzureResultCode.BlockBlobFailure
                                 rval.Ex = ex
@@ -1919,11 +1919,11 @@ Public Class AzureFunctions
                         ' to all upper, or the reverse). The time read below comes from whichever
                         ' blob was found.
                         Dim extension As String = System.IO.Path.GetExtension(AzureFileName)
-                        Dim alt_extension As String = String.Empty
+                        Dim alt_filename As String = String.Empty
                         If extension = extension.ToLower() Then
-                            alt_extension = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToUpper()
+                            alt_filename = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToUpper()
                             Try
-                                blockBlob = container.GetBlockBlobReference(alt_extension)
+                                blockBlob = container.GetBlockBlobReference(alt_filename)
                             Catch ex As Exception
                                 rval.ErrorCode = AzureResult.AzureResultCode.BlockBlobFailure
                                 rval.Ex = ex
@@ -1936,9 +1936,9 @@ Public Class AzureFunctions
                                 Return Date.MinValue
                             End If
                         ElseIf extension = extension.ToUpper() Then
-                            alt_extension = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToLower()
+                            alt_filename = AzureFileName.Substring(0, AzureFileName.Length - extension.Length) & extension.ToLower()
                             Try
-                                blockBlob = container.GetBlockBlobReference(alt_extension)
+                                blockBlob = container.GetBlockBlobReference(alt_filename)
                             Catch ex As Exception
                                 rval.ErrorCode = AzureResult.AzureResultCode.BlockBlobFailure
                                 rval.Ex = ex
