@@ -27,12 +27,12 @@ Public Class AzureFunctions
     ''' This function returns yes if the container exists
     ''' </summary>
     <DebuggerNonUserCode()>
-    Private Shared Function CloudBlobContainerExists(oC As CloudBlobContainer) As Boolean
+    Private Shared Function CloudBlobContainerExists(oContainer As CloudBlobContainer) As Boolean
         ' Any exception, including network or authorization failures, returns False, so callers
         ' treat a failed check the same as a missing container. Passing Nothing for both arguments
         ' uses the client's default request options.
         Try
-            Return oC.Exists(Nothing, Nothing)
+            Return oContainer.Exists(Nothing, Nothing)
         Catch ex As Exception
         End Try
         Return False
@@ -43,11 +43,11 @@ Public Class AzureFunctions
     ''' over it and does not stop on the exceptions swallowed inside.
     ''' </summary>
     <DebuggerNonUserCode()>
-    Private Shared Function blockBlobExists(oB As CloudBlockBlob) As Boolean
+    Private Shared Function blockBlobExists(oBlockBlob As CloudBlockBlob) As Boolean
         Try
             ' Same mapping as the container check: any failure reads as "no such blob", which
             ' sends callers into the extension fallback or a not-found result.
-            Return CType(oB, CloudBlob).Exists(Nothing, Nothing)
+            Return oBlockBlob.Exists(Nothing, Nothing)
         Catch ex As Exception
 
         End Try
@@ -1512,8 +1512,7 @@ Public Class AzureFunctions
                 If oMetadata IsNot Nothing Then
                     ' Only keys listed in oMetadata.Keys are touched. bChanged becomes True for
                     ' each one, so SetMetadata runs even when every value was empty.
-                    Dim lstKeys As List(Of String) = oMetadata.Keys
-                    For Each key As String In lstKeys
+                    For Each key As String In oMetadata.Keys
                         Dim value As String = String.Empty
                         Try
                             value = oMetadata.GetMetaData(key, String.Empty)
@@ -1705,8 +1704,7 @@ Public Class AzureFunctions
                     bChanged = True
                 End If
                 If oMetadata IsNot Nothing Then
-                    Dim lstKeys As List(Of String) = oMetadata.Keys
-                    For Each key As String In lstKeys
+                    For Each key As String In oMetadata.Keys
                         Dim value As String = String.Empty
                         Try
                             value = oMetadata.GetMetaData(key, String.Empty)

@@ -38,7 +38,7 @@ Public Class AzureMetaData
         sASCIIValue = System.Text.Encoding.ASCII.GetString(
                       System.Text.Encoding.Convert(System.Text.Encoding.Unicode,
                                                    System.Text.Encoding.ASCII,
-                                                   System.Text.Encoding.Unicode.GetBytes(sValue))).ToString
+                                                   System.Text.Encoding.Unicode.GetBytes(sValue)))
       Catch
       End Try
 
