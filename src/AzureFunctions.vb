@@ -1215,8 +1215,8 @@ Public Class AzureFunctions
     End Function
     ''' <summary>
     ''' Uploads SourcePath as Destination, creating the container if it is missing, then writes
-    ''' LastModified and the given metadata. The result reflects the file open, the setup steps and
-    ''' the upload; the metadata step never changes it.
+    ''' LastModified and the given metadata. The result reflects the file open, the setup steps, the
+    ''' upload and the metadata step.
     ''' </summary>
     Public Shared Function UploadDocumentToAzure(SourcePath As String, Destination As String, AzureContainerName As String, oMetadata As AzureMetaData) As AzureResult
         Dim rval As New AzureResult
